@@ -37,9 +37,8 @@ Public Class Form1
         For i As Integer = 0 To arr.Length - 1
             Dim comp As Double
             ' Starting at i visits each unordered pair once, and the same-name check below skips
-            ' the self pair. That pair is still counted, so the overall average includes it as 0.
+            ' the self pair. Only the pairs that are compared are counted.
             For j As Integer = i To arr.Length - 1
-                count += 1
                 temp1 = OpenFileDialog1.FileNames(i)
                 temp2 = OpenFileDialog1.FileNames(j)
                 temp1 = temp1.Substring(temp1.LastIndexOf("\") + 1)
@@ -47,6 +46,7 @@ Public Class Form1
                 If (temp1 = temp2) Then
                     Continue For
                 End If
+                count += 1
                 comp = compareArray2(arr(i), arr(j), threshold)
                 If comp >= threshold Then
                     Me.ListBox1.Items.Add(comp.ToString("P") + ":" + vbTab + vbTab + temp1 + ", " + temp2)
@@ -95,7 +95,10 @@ Public Class Form1
         Next
         ' Tiles that match and are zero are dropped from the denominator, but tiles that differ
         ' stay in it. For example, 128 tiles with 10 matching, 2 of them empty, give 8 / 126,
-        ' about 0.063. If every tile matches and is empty, this is 0 / 0 and yields NaN.
+        ' about 0.063. If every tile matches and is empty, no graphical data is shared: 0.
+        If count = 0 Then
+            Return 0
+        End If
         Return sims / count
     End Function
 
