@@ -8,7 +8,7 @@ using Color = IXVOTOR.Graphics.Color;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
 
-namespace IXVOTOR.Tests
+namespace Terra_Stripe.Tests
 {
     public class LibraryTests
     {
@@ -58,7 +58,7 @@ namespace IXVOTOR.Tests
             file.Seek(0);
             Assert.Equal((byte)'@', file.ReadByte());
             file.Close();
-            System.IO.File.Delete(path);
+            File.Delete(path);
             Assert.ThrowsAny<IOException>(() => new RomFile(path));
         }
 
