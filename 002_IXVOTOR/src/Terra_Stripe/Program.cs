@@ -72,6 +72,10 @@ namespace Terra_Stripe
 
 		public static bool debug = false;
 
+		///<summary>Settings kept in settings.txt in the program folder</summary>  
+		private static SSSS settings = null;
+		private static string settingsFile = Path.Combine(Application.StartupPath, "settings.txt");
+
 		///<summary>Stack containing the undo data</summary>  
 		private static LimitedStack<Tilemap> undoStack = null;
 
@@ -161,6 +165,12 @@ namespace Terra_Stripe
 			Application.SetCompatibleTextRenderingDefault(false);
 			
 			form = new MainForm();
+			
+			settings = new SSSS(settingsFile, new string[] { "Debug" }, new string[] { autoDebug ? "true" : "false" });
+			if (settings["Debug"].ToLower() == "true") {
+				form.EnableDebug();
+				debug = true;
+			}
 			
 			// Must run after the form exists, because UpdateUndoMenus calls into it.
 			ClearUndo();
@@ -607,6 +617,7 @@ namespace Terra_Stripe
 				return false;
 			} else {
 				closing = true;
+				settings.Save(settingsFile);
 				Application.Exit();
 				return true;
 			}
