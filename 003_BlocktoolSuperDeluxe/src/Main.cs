@@ -147,8 +147,9 @@ namespace Blocktool_Super_Deluxe
 					return null;
 				}
 				
-				blocks.Add(new BlockInfo(id, parts[1].Trim()));
-				blocklist.Items.Add(new ListViewItem(new string[] { id.ToString("X"), parts[1].Trim() }));
+				BlockInfo block = new BlockInfo(id, parts[1].Trim());
+				blocks.Add(block);
+				blocklist.Items.Add(new ListViewItem(new string[] { id.ToString("X"), block.BINFileName }));
 			}
 			
 			return blocks;
@@ -160,7 +161,7 @@ namespace Blocktool_Super_Deluxe
 		/// <returns>The body size, or -1 if there is no valid tag.</returns>
 		private static int RATSBodySize(byte[] data, int position)
 		{
-			if(position < 0 || position + ratssize > data.Length || Encoding.ASCII.GetString(data, position, 4) != "STAR")
+			if(position < 0 || position + ratssize > data.Length || data[position] != 'S' || data[position + 1] != 'T' || data[position + 2] != 'A' || data[position + 3] != 'R')
 			{
 				return -1;
 			}
