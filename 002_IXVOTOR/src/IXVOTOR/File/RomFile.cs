@@ -102,9 +102,16 @@ namespace IXVOTOR.File
         public byte[] ReadByteArray(int count)
         {
             byte[] data = new byte[count];
-            for (int i = 0; i < count; i++)
+            int read = 0;
+            while (read < count)
             {
-                data[i] = this.ReadByte();
+                int n = this.stream.Read(data, read, count - read);
+                if (n == 0)
+                {
+                    throw new EndOfStreamException();
+                }
+
+                read += n;
             }
 
             return data;
