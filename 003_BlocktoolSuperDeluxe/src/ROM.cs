@@ -130,29 +130,33 @@ namespace Blocktool_Super_Deluxe
 					FileStream romstream = new FileStream(romopen.FileName,FileMode.Open);
 					
 					// Check if there is a 512 byte header by checking the filesize
-					hasHeader = ((romstream.Length % banksize) == headersize);
+					bool header = ((romstream.Length % banksize) == headersize);
 					
 					// Move the stream past the header if there is one
-					romstream.Seek(hasHeader ? headersize : 0,SeekOrigin.Begin);
+					romstream.Seek(header ? headersize : 0,SeekOrigin.Begin);
 					
 					BinaryReader romReader;
 					romReader = new BinaryReader(romstream);
 					// Example: a 524,800-byte file leaves 512 after dividing by 32,768, so it
 					// counts as headered and 524,288 bytes are read.
-					romstore = romReader.ReadBytes((int) romstream.Length - (hasHeader ? headersize : 0));
-					
-					// Snapshot of the image as loaded; SaveROM compares against it byte by byte,
-					// so both arrays must keep the same length.
-					romstorecopy = new byte[romstore.Length];
-					Array.Copy(romstore, 0, romstorecopy, 0, romstore.Length);
+					byte[] store = romReader.ReadBytes((int) romstream.Length - (header ? headersize : 0));
 					
 					// Search for the Lunar Magic string, if the string isn't found give up
-					if(General.StringSearch(lmstring, romstore, 0) != lmstringoffset)
+					if(General.StringSearch(lmstring, store, 0) != lmstringoffset)
 					{
 						MessageBox.Show("This isn't a SMW ROM that has been saved in Lunar Magic", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
 						romstream.Close();
 						return OpenROMResult.Failed;
 					}
+
+					// Only an accepted file replaces the loaded image
+					hasHeader = header;
+					romstore = store;
+					
+					// Snapshot of the image as loaded; SaveROM compares against it byte by byte,
+					// so both arrays must keep the same length.
+					romstorecopy = new byte[romstore.Length];
+					Array.Copy(romstore, 0, romstorecopy, 0, romstore.Length);
 
 					// Get the ROM file name
 					romfilename = romopen.FileName;

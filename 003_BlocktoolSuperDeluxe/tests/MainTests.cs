@@ -92,6 +92,15 @@ namespace Blocktool_Super_Deluxe.Tests
 			Open(Rom("shifted.smc", shifted, false));
 			Assert.Equal(1, answerer.Boxes);
 			Assert.Equal("headered.smc is patched.", Status);
+
+			// The refused file leaves the headered image loaded: Insert and Save write into it.
+			Click("insertbutton");
+			Click("savebutton");
+			byte[] saved = File.ReadAllBytes(Path.Combine(folder, "headered.smc"));
+			Assert.Equal(0x200 + 0x100000, saved.Length);
+			Assert.Equal(0x200 + 0x80008, General.StringSearch(name, saved, 0));
+			Assert.Equal(0x200 + 0x7F0A0, General.StringSearch("Lunar Magic", saved, 0));
+			Assert.Equal(shifted, File.ReadAllBytes(Path.Combine(folder, "shifted.smc")));
 		}
 
 		[Fact]
