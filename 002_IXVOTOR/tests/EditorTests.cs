@@ -115,7 +115,9 @@ namespace Terra_Stripe.Tests
             Tools[2].PerformClick();
             Drag(10, 10, 11, 10);
             Assert.Equal(Program.DrawingMode.Move, Program.drawMode);
-            Drag(10, 10, 15, 20);
+            // Grabbed on its second tile, not its corner: one tile to the right, then on.
+            Drag(11, 10, 12, 10);
+            Drag(12, 10, 16, 20);
             Tools[0].PerformClick();
             Assert.Equal(new ushort[] { 0xFFFF, 0xFFFF, 0x0001, 0x0402 }, new[] { Cell(10, 10), Cell(11, 10), Cell(15, 20), Cell(16, 20) });
 

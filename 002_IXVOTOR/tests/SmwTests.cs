@@ -112,6 +112,8 @@ namespace Terra_Stripe.Tests
             Assert.Equal(0x200 + 0x87FF0, free.Find(8).romAddress);
             Assert.Equal(0x200 + 0x88000, free.Find(9).romAddress);
             Assert.Throws<StringException>(() => free.Find(0x7FF9));
+            Assert.Throws<StringException>(() => free.Find(0xFFFFFFFF));
+            Assert.Throws<StringException>(() => free.Find(0x80000000));
             Assert.Throws<UnexpandedRomException>(() => new FreeSpace(Rom(0x80000)));
         }
 

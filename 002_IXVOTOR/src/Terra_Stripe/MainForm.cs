@@ -932,7 +932,7 @@ namespace Terra_Stripe {
 								if (Y + this.selectH > 64) {
 									Y += (int)(64 - (Y + this.selectH));
 								}
-								if (X != this.selectX2 || Y != this.selectY2) {
+								if (X != this.selectX1 || Y != this.selectY1) {
 									this.selectX1 = (uint)X;
 									this.selectY1 = (uint)Y;
 									// The anchor moves to the current tile, so the next move is

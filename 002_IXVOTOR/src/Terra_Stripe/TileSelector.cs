@@ -80,6 +80,7 @@ namespace Terra_Stripe {
 			// moveButton
 			// 
 			this.moveButton.Image = global::Terra_Stripe.Properties.Resources.move;
+			this.moveButton.Enabled = false;
 			this.moveButton.Text = "Move";
 			// 
 			// tilesBox
@@ -155,6 +156,7 @@ namespace Terra_Stripe {
 			this.Controls.Add(this.flipYBox);
 			this.Controls.Add(this.priorityBox);
 			this.Controls.Add(this.emptyBox);
+			this.ControlBox = false;
 			this.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedToolWindow;
 			this.ShowInTaskbar = false;
 			this.Text = "Tile Selector";

@@ -32,7 +32,7 @@ namespace IXVOTOR.SMW
         /// </summary>
         public RomAddress Find(uint length)
         {
-            int needed = (int)length + 8;
+            long needed = (long)length + 8;
             int position = 0;
             while (position + needed <= this.data.Length)
             {
