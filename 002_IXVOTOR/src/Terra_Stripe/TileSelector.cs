@@ -156,10 +156,10 @@ namespace Terra_Stripe {
 			this.Controls.Add(this.flipYBox);
 			this.Controls.Add(this.priorityBox);
 			this.Controls.Add(this.emptyBox);
-			this.ControlBox = false;
 			this.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedToolWindow;
 			this.ShowInTaskbar = false;
 			this.Text = "Tile Selector";
+			this.ControlBox = false;
 			this.FormClosing += new System.Windows.Forms.FormClosingEventHandler(this.TileSelector_FormClosing);
 			this.ResumeLayout(false);
 			this.PerformLayout();
