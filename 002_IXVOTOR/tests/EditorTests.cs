@@ -157,6 +157,7 @@ namespace Terra_Stripe.Tests
             Assert.Equal(new ushort[] { 0x2001, 0x2C04, 0xFFFF }, new[] { Cell(10, 10), Cell(13, 10), Cell(0, 0) });
             Menu("Edit", "Change Priority", "Set Image to Low Priority").PerformClick();
             Assert.Equal(0x0C04, Cell(13, 10));
+            Assert.True(Program.changes);
         }
 
         [Fact]
@@ -198,6 +199,9 @@ namespace Terra_Stripe.Tests
         public void SaveImageWritesTheImageIntoFreeSpaceAndRepoints()
         {
             LoadMisc1();
+            // A table image that fails to load leaves the loaded one as the one to repoint.
+            Program.imagePointers[5] = new SnesAddress(true, 0x00C008, true);
+            Assert.False(Program.LoadImage(Program.ImageType.TilesetImage, 5));
             Dialog(Menu("File", "Save Image..."), d =>
             {
                 Assert.Equal("Title screen", Get<TextBox>(d, "nameBox").Text);

@@ -75,6 +75,18 @@ namespace Terra_Stripe.Tests
         }
 
         [Fact]
+        public void UnsafeBitmapCopiesEveryRowOfAnOddWidth()
+        {
+            // Width 10 gives 30 bytes a row, padded to 32.
+            System.Drawing.Bitmap odd = new System.Drawing.Bitmap(10, 3);
+            odd.SetPixel(9, 2, System.Drawing.Color.Red);
+            foreach (UnsafeBitmap copy in new[] { new UnsafeBitmap(odd), UnsafeBitmap.FastCreate(odd) })
+            {
+                Assert.Equal(System.Drawing.Color.Red.ToArgb(), copy.Bitmap.GetPixel(9, 2).ToArgb());
+            }
+        }
+
+        [Fact]
         public void TilemapDrawsThroughTheGraphicsSetWithFlipsPalettePriorityAndNullCells()
         {
             // Tile 0 of the second file: pixel (0, 0) is 1, (7, 0) is 2 and (3, 2) is 3.

@@ -185,6 +185,12 @@ namespace Blocktool_Super_Deluxe
 					MessageBox.Show("Application doesn't have authorized access", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
 					return OpenROMResult.Failed;
 				}
+
+				catch(IOException)
+				{
+					MessageBox.Show("The file is being used by another process or is otherwise inaccessible", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
+					return OpenROMResult.Failed;
+				}
 			}
 		
 			else		

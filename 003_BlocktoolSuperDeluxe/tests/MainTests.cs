@@ -90,7 +90,12 @@ namespace Blocktool_Super_Deluxe.Tests
 			byte[] shifted = new byte[0x100000];
 			Array.Copy(Image(0x100000), 0x7F0A0, shifted, 0x7F2A0, 16);
 			Open(Rom("shifted.smc", shifted, false));
-			Assert.Equal(1, answerer.Boxes);
+			// A file that another program holds open is refused with a message.
+			using(new FileStream(Path.Combine(folder, "plain.smc"), FileMode.Open, FileAccess.Read, FileShare.None))
+			{
+				Open(Path.Combine(folder, "plain.smc"));
+			}
+			Assert.Equal(2, answerer.Boxes);
 			Assert.Equal("headered.smc is patched.", Status);
 
 			// The refused file leaves the headered image loaded: Insert and Save write into it.

@@ -450,7 +450,7 @@ namespace Terra_Stripe
 				
 				try {
 					// Imported files are read at offset 0 as they are. Only ROM images are
-					// range-checked and change imageType/imageId.
+					// range-checked and, once loaded, change imageType/imageId.
 					if (type != ImageType.ImportedImage) {
 						// Bank bit 7 is masked off, so 0x9BA000 and 0x1BA000 name the same place.
 						// Banks 0x7E and above are RAM, and offsets below 0x8000 are not ROM in
@@ -460,8 +460,6 @@ namespace Terra_Stripe
 						if (address.snesAddress >> 16 >= 0x7E || (address.snesAddress & 0xFFFF) < 0x8000) {
 							throw new StringException("The stripe image is not stored in the ROM and can't be loaded.");
 						}
-						imageType = type;
-						imageId = id;
 					}
 					
 					try {
@@ -518,6 +516,10 @@ namespace Terra_Stripe
 						throw new StringException("An unknown error occurred while loading stripe image data.\nThe image will not be loaded.");
 					}
 					romMap = map;
+					if (type != ImageType.ImportedImage) {
+						imageType = type;
+						imageId = id;
+					}
 					
 					file.Close();
 					file = null;
@@ -1040,6 +1042,7 @@ namespace Terra_Stripe
 			}
 			
 			romMap = newMap;
+			changes = true;
 			RenderField();
 		}
 		
@@ -1108,6 +1111,7 @@ namespace Terra_Stripe
 				// tag.
 				length = file.ReadWord() + 9;
 			} catch {
+				file.Close();
 				throw new StringException("Could not read from ROM.\nThe image could not be deleted.");
 			}
 			bool ok = true;
@@ -1117,6 +1121,7 @@ namespace Terra_Stripe
 				ok = false;
 			}
 			if (!ok) {
+				file.Close();
 				throw new StringException("Internal image pointer does not point at a RAT tag.\nThe image could not be deleted.");
 			}
 			try {
@@ -1124,7 +1129,8 @@ namespace Terra_Stripe
 				file.Seek(rats);
 				file.WriteByteArray(data);
 			} catch {
-				throw new StringException("Could write to ROM.\nThe image could not be deleted.");
+				file.Close();
+				throw new StringException("Could not write to ROM.\nThe image could not be deleted.");
 			}
 			file.Close();
 			

@@ -37,9 +37,10 @@ namespace IXVOTOR.Graphics
             this.LockBitmap();
             temp.LockBitmap();
 
-            int size = bwidth * bheight;
-            Color* sourcePixel = (Color*)temp.pBase;
-            Color* destinationPixel = (Color*)this.pBase;
+            // Whole rows are copied byte by byte, padding included, as both share one stride.
+            int size = this.width * bheight;
+            byte* sourcePixel = temp.pBase;
+            byte* destinationPixel = this.pBase;
             for (int i = 0; i < size; i++)
             {
                 *destinationPixel++ = *sourcePixel++;
@@ -153,8 +154,8 @@ namespace IXVOTOR.Graphics
         }
 
         /// <summary>
-        /// Copies through an unrolled loop of 64 pixels per pass, then a tail loop for the
-        /// remaining pixels.
+        /// Copies whole rows, padding included, through an unrolled loop of 64 bytes per pass,
+        /// then a tail loop for the remaining bytes.
         /// </summary>
         public static unsafe UnsafeBitmap FastCreate(Bitmap bitmap)
         {
@@ -167,11 +168,11 @@ namespace IXVOTOR.Graphics
             newbmp.LockBitmap();
             oldbmp.LockBitmap();
 
-            int size = bwidth * bheight;
-            Color* oldc = (Color*)oldbmp.pBase;
-            Color* newc = (Color*)newbmp.pBase;
+            int size = newbmp.width * bheight;
+            byte* oldc = oldbmp.pBase;
+            byte* newc = newbmp.pBase;
             int i;
-            // The condition i + 64 <= size stops before a partial block. Example: 100 pixels run
+            // The condition i + 64 <= size stops before a partial block. Example: 100 bytes run
             // one block of 64, then 36 single copies.
             for (i = 0; i + 64 <= size; i += 64)
             {
