@@ -10,7 +10,7 @@ namespace IXVOTOR.Graphics
     public class UnsafeBitmap
     {
         public Bitmap bitmap;
-        private int width;
+        private int stride;
         private BitmapData bitmapData = null;
         protected unsafe byte* pBase = null;
 
@@ -33,20 +33,20 @@ namespace IXVOTOR.Graphics
 
             // The source is locked as 24-bit whatever its own format, so GDI+ converts it during
             // the lock.
-            UnsafeBitmap temp = UnsafeBitmap.Encapsulate(bitmap);
+            UnsafeBitmap source = UnsafeBitmap.Encapsulate(bitmap);
             this.LockBitmap();
-            temp.LockBitmap();
+            source.LockBitmap();
 
             // Whole rows are copied byte by byte, padding included, as both share one stride.
-            int size = this.width * bheight;
-            byte* sourcePixel = temp.pBase;
+            int size = this.stride * bheight;
+            byte* sourcePixel = source.pBase;
             byte* destinationPixel = this.pBase;
             for (int i = 0; i < size; i++)
             {
                 *destinationPixel++ = *sourcePixel++;
             }
 
-            temp.UnlockBitmap();
+            source.UnlockBitmap();
             this.UnlockBitmap();
         }
 
@@ -75,14 +75,12 @@ namespace IXVOTOR.Graphics
         {
             get
             {
-                Color value = *this.PixelAt(x, y);
-                return value;
+                return *this.PixelAt(x, y);
             }
 
             set
             {
-                Color* pixel = this.PixelAt(x, y);
-                *pixel = value;
+                *this.PixelAt(x, y) = value;
             }
         }
 
@@ -94,10 +92,10 @@ namespace IXVOTOR.Graphics
 
             // Row stride is the bytes per row rounded up to a multiple of 4, matching GDI+ padding
             // for 24-bit rows. Example: width 10 gives 30 bytes, rounded up to 32.
-            this.width = ((int)boundsF.Width * sizeof(Color));
-            if (this.width % 4 != 0)
+            this.stride = ((int)boundsF.Width * sizeof(Color));
+            if (this.stride % 4 != 0)
             {
-                this.width = 4 * (this.width / 4 + 1);
+                this.stride = 4 * (this.stride / 4 + 1);
             }
 
             // Until UnlockBitmap is called, the bitmap must not be drawn or locked again.
@@ -135,7 +133,7 @@ namespace IXVOTOR.Graphics
         /// </summary>
         private unsafe Color* PixelAt(uint x, uint y)
         {
-            return (Color*)(this.pBase + y * this.width + x * sizeof(Color));
+            return (Color*)(this.pBase + y * this.stride + x * sizeof(Color));
         }
 
         /// <summary>
@@ -168,7 +166,7 @@ namespace IXVOTOR.Graphics
             newbmp.LockBitmap();
             oldbmp.LockBitmap();
 
-            int size = newbmp.width * bheight;
+            int size = newbmp.stride * bheight;
             byte* oldc = oldbmp.pBase;
             byte* newc = newbmp.pBase;
             int i;
