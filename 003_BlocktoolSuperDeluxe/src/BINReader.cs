@@ -1,5 +1,6 @@
 #region Using Statements
 using System;
+#endregion
 
 namespace Blocktool_Super_Deluxe
 {
@@ -52,4 +53,3 @@ namespace Blocktool_Super_Deluxe
 		}
 	}
 }
-#endregion

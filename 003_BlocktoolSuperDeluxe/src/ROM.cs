@@ -160,8 +160,7 @@ namespace Blocktool_Super_Deluxe
 
 					// Get the ROM file name
 					romfilename = romopen.FileName;
-                                	var romsafename = new FileInfo(romfilename);
-                                	romsafefilename = romsafename.Name;
+					romsafefilename = new FileInfo(romfilename).Name;
 					
 					isromloaded = true;
 					
