@@ -900,8 +900,8 @@ namespace Terra_Stripe {
 								}
 							}
 							u.UnlockBitmap();
-							selectVisibleImage = (Bitmap)u;
-							pictureBox1.Image = (Bitmap)u;
+							selectVisibleImage = u;
+							pictureBox1.Image = u;
 							break;
 						case Program.DrawingMode.Pen:
 							if (e.X >= 0 && e.X < 512 && e.Y >= 0 && e.Y < 512) {
@@ -1236,11 +1236,11 @@ namespace Terra_Stripe {
 			imgin.LockBitmap();
 			for (uint Y = 0; Y < H; Y++) {
 				uint realY = Y + y1;
-				uint RealY = realY << 3;
+				uint sourceY = realY << 3;
 				uint y = Y << 3;
 				for (uint X = 0; X < W; X++) {
 					uint realX = X + x1;
-					uint RealX = realX << 3;
+					uint sourceX = realX << 3;
 					uint x = X << 3;
 
 					selec[X, Y] = field[realX, realY];
@@ -1248,77 +1248,77 @@ namespace Terra_Stripe {
 					// re-rendered below without them.
 					field[realX, realY] = 0xFFFF;
 
-					image[x, y] = imgin[RealX, RealY];
-					image[x + 1, y] = imgin[RealX + 1, RealY];
-					image[x + 2, y] = imgin[RealX + 2, RealY];
-					image[x + 3, y] = imgin[RealX + 3, RealY];
-					image[x + 4, y] = imgin[RealX + 4, RealY];
-					image[x + 5, y] = imgin[RealX + 5, RealY];
-					image[x + 6, y] = imgin[RealX + 6, RealY];
-					image[x + 7, y] = imgin[RealX + 7, RealY];
-					image[x, y + 1] = imgin[RealX, RealY + 1];
-					image[x + 1, y + 1] = imgin[RealX + 1, RealY + 1];
-					image[x + 2, y + 1] = imgin[RealX + 2, RealY + 1];
-					image[x + 3, y + 1] = imgin[RealX + 3, RealY + 1];
-					image[x + 4, y + 1] = imgin[RealX + 4, RealY + 1];
-					image[x + 5, y + 1] = imgin[RealX + 5, RealY + 1];
-					image[x + 6, y + 1] = imgin[RealX + 6, RealY + 1];
-					image[x + 7, y + 1] = imgin[RealX + 7, RealY + 1];
-					image[x, y + 2] = imgin[RealX, RealY + 2];
-					image[x + 1, y + 2] = imgin[RealX + 1, RealY + 2];
-					image[x + 2, y + 2] = imgin[RealX + 2, RealY + 2];
-					image[x + 3, y + 2] = imgin[RealX + 3, RealY + 2];
-					image[x + 4, y + 2] = imgin[RealX + 4, RealY + 2];
-					image[x + 5, y + 2] = imgin[RealX + 5, RealY + 2];
-					image[x + 6, y + 2] = imgin[RealX + 6, RealY + 2];
-					image[x + 7, y + 2] = imgin[RealX + 7, RealY + 2];
-					image[x, y + 3] = imgin[RealX, RealY + 3];
-					image[x + 1, y + 3] = imgin[RealX + 1, RealY + 3];
-					image[x + 2, y + 3] = imgin[RealX + 2, RealY + 3];
-					image[x + 3, y + 3] = imgin[RealX + 3, RealY + 3];
-					image[x + 4, y + 3] = imgin[RealX + 4, RealY + 3];
-					image[x + 5, y + 3] = imgin[RealX + 5, RealY + 3];
-					image[x + 6, y + 3] = imgin[RealX + 6, RealY + 3];
-					image[x + 7, y + 3] = imgin[RealX + 7, RealY + 3];
-					image[x, y + 4] = imgin[RealX, RealY + 4];
-					image[x + 1, y + 4] = imgin[RealX + 1, RealY + 4];
-					image[x + 2, y + 4] = imgin[RealX + 2, RealY + 4];
-					image[x + 3, y + 4] = imgin[RealX + 3, RealY + 4];
-					image[x + 4, y + 4] = imgin[RealX + 4, RealY + 4];
-					image[x + 5, y + 4] = imgin[RealX + 5, RealY + 4];
-					image[x + 6, y + 4] = imgin[RealX + 6, RealY + 4];
-					image[x + 7, y + 4] = imgin[RealX + 7, RealY + 4];
-					image[x, y + 5] = imgin[RealX, RealY + 5];
-					image[x + 1, y + 5] = imgin[RealX + 1, RealY + 5];
-					image[x + 2, y + 5] = imgin[RealX + 2, RealY + 5];
-					image[x + 3, y + 5] = imgin[RealX + 3, RealY + 5];
-					image[x + 4, y + 5] = imgin[RealX + 4, RealY + 5];
-					image[x + 5, y + 5] = imgin[RealX + 5, RealY + 5];
-					image[x + 6, y + 5] = imgin[RealX + 6, RealY + 5];
-					image[x + 7, y + 5] = imgin[RealX + 7, RealY + 5];
-					image[x, y + 6] = imgin[RealX, RealY + 6];
-					image[x + 1, y + 6] = imgin[RealX + 1, RealY + 6];
-					image[x + 2, y + 6] = imgin[RealX + 2, RealY + 6];
-					image[x + 3, y + 6] = imgin[RealX + 3, RealY + 6];
-					image[x + 4, y + 6] = imgin[RealX + 4, RealY + 6];
-					image[x + 5, y + 6] = imgin[RealX + 5, RealY + 6];
-					image[x + 6, y + 6] = imgin[RealX + 6, RealY + 6];
-					image[x + 7, y + 6] = imgin[RealX + 7, RealY + 6];
-					image[x, y + 7] = imgin[RealX, RealY + 7];
-					image[x + 1, y + 7] = imgin[RealX + 1, RealY + 7];
-					image[x + 2, y + 7] = imgin[RealX + 2, RealY + 7];
-					image[x + 3, y + 7] = imgin[RealX + 3, RealY + 7];
-					image[x + 4, y + 7] = imgin[RealX + 4, RealY + 7];
-					image[x + 5, y + 7] = imgin[RealX + 5, RealY + 7];
-					image[x + 6, y + 7] = imgin[RealX + 6, RealY + 7];
-					image[x + 7, y + 7] = imgin[RealX + 7, RealY + 7];
+					image[x, y] = imgin[sourceX, sourceY];
+					image[x + 1, y] = imgin[sourceX + 1, sourceY];
+					image[x + 2, y] = imgin[sourceX + 2, sourceY];
+					image[x + 3, y] = imgin[sourceX + 3, sourceY];
+					image[x + 4, y] = imgin[sourceX + 4, sourceY];
+					image[x + 5, y] = imgin[sourceX + 5, sourceY];
+					image[x + 6, y] = imgin[sourceX + 6, sourceY];
+					image[x + 7, y] = imgin[sourceX + 7, sourceY];
+					image[x, y + 1] = imgin[sourceX, sourceY + 1];
+					image[x + 1, y + 1] = imgin[sourceX + 1, sourceY + 1];
+					image[x + 2, y + 1] = imgin[sourceX + 2, sourceY + 1];
+					image[x + 3, y + 1] = imgin[sourceX + 3, sourceY + 1];
+					image[x + 4, y + 1] = imgin[sourceX + 4, sourceY + 1];
+					image[x + 5, y + 1] = imgin[sourceX + 5, sourceY + 1];
+					image[x + 6, y + 1] = imgin[sourceX + 6, sourceY + 1];
+					image[x + 7, y + 1] = imgin[sourceX + 7, sourceY + 1];
+					image[x, y + 2] = imgin[sourceX, sourceY + 2];
+					image[x + 1, y + 2] = imgin[sourceX + 1, sourceY + 2];
+					image[x + 2, y + 2] = imgin[sourceX + 2, sourceY + 2];
+					image[x + 3, y + 2] = imgin[sourceX + 3, sourceY + 2];
+					image[x + 4, y + 2] = imgin[sourceX + 4, sourceY + 2];
+					image[x + 5, y + 2] = imgin[sourceX + 5, sourceY + 2];
+					image[x + 6, y + 2] = imgin[sourceX + 6, sourceY + 2];
+					image[x + 7, y + 2] = imgin[sourceX + 7, sourceY + 2];
+					image[x, y + 3] = imgin[sourceX, sourceY + 3];
+					image[x + 1, y + 3] = imgin[sourceX + 1, sourceY + 3];
+					image[x + 2, y + 3] = imgin[sourceX + 2, sourceY + 3];
+					image[x + 3, y + 3] = imgin[sourceX + 3, sourceY + 3];
+					image[x + 4, y + 3] = imgin[sourceX + 4, sourceY + 3];
+					image[x + 5, y + 3] = imgin[sourceX + 5, sourceY + 3];
+					image[x + 6, y + 3] = imgin[sourceX + 6, sourceY + 3];
+					image[x + 7, y + 3] = imgin[sourceX + 7, sourceY + 3];
+					image[x, y + 4] = imgin[sourceX, sourceY + 4];
+					image[x + 1, y + 4] = imgin[sourceX + 1, sourceY + 4];
+					image[x + 2, y + 4] = imgin[sourceX + 2, sourceY + 4];
+					image[x + 3, y + 4] = imgin[sourceX + 3, sourceY + 4];
+					image[x + 4, y + 4] = imgin[sourceX + 4, sourceY + 4];
+					image[x + 5, y + 4] = imgin[sourceX + 5, sourceY + 4];
+					image[x + 6, y + 4] = imgin[sourceX + 6, sourceY + 4];
+					image[x + 7, y + 4] = imgin[sourceX + 7, sourceY + 4];
+					image[x, y + 5] = imgin[sourceX, sourceY + 5];
+					image[x + 1, y + 5] = imgin[sourceX + 1, sourceY + 5];
+					image[x + 2, y + 5] = imgin[sourceX + 2, sourceY + 5];
+					image[x + 3, y + 5] = imgin[sourceX + 3, sourceY + 5];
+					image[x + 4, y + 5] = imgin[sourceX + 4, sourceY + 5];
+					image[x + 5, y + 5] = imgin[sourceX + 5, sourceY + 5];
+					image[x + 6, y + 5] = imgin[sourceX + 6, sourceY + 5];
+					image[x + 7, y + 5] = imgin[sourceX + 7, sourceY + 5];
+					image[x, y + 6] = imgin[sourceX, sourceY + 6];
+					image[x + 1, y + 6] = imgin[sourceX + 1, sourceY + 6];
+					image[x + 2, y + 6] = imgin[sourceX + 2, sourceY + 6];
+					image[x + 3, y + 6] = imgin[sourceX + 3, sourceY + 6];
+					image[x + 4, y + 6] = imgin[sourceX + 4, sourceY + 6];
+					image[x + 5, y + 6] = imgin[sourceX + 5, sourceY + 6];
+					image[x + 6, y + 6] = imgin[sourceX + 6, sourceY + 6];
+					image[x + 7, y + 6] = imgin[sourceX + 7, sourceY + 6];
+					image[x, y + 7] = imgin[sourceX, sourceY + 7];
+					image[x + 1, y + 7] = imgin[sourceX + 1, sourceY + 7];
+					image[x + 2, y + 7] = imgin[sourceX + 2, sourceY + 7];
+					image[x + 3, y + 7] = imgin[sourceX + 3, sourceY + 7];
+					image[x + 4, y + 7] = imgin[sourceX + 4, sourceY + 7];
+					image[x + 5, y + 7] = imgin[sourceX + 5, sourceY + 7];
+					image[x + 6, y + 7] = imgin[sourceX + 6, sourceY + 7];
+					image[x + 7, y + 7] = imgin[sourceX + 7, sourceY + 7];
 				}
 			}
 			imgin.UnlockBitmap();
 			image.UnlockBitmap();
 
-			this.trueImage = (Bitmap)Program.RenderFieldImg();
-			this.selectionImage = (Bitmap)image;
+			this.trueImage = Program.RenderFieldImg();
+			this.selectionImage = image;
 			this.selectionMap = selec;
 			this.selectW = W;
 			this.selectH = H;
@@ -1435,7 +1435,7 @@ namespace Terra_Stripe {
 			sel.UnlockBitmap();
 			field.UnlockBitmap();
 
-			this.pictureBox1.Image = (Bitmap)field;
+			this.pictureBox1.Image = field;
 		}
 
 		/// <summary>
@@ -1492,10 +1492,10 @@ namespace Terra_Stripe {
 					}
 					image.UnlockBitmap();
 
-					this.selectionImage = (Bitmap)image;
+					this.selectionImage = image;
 					// The floating selection works on a clone of the clipboard map, not on the
 					// clipboard object itself. The origin is the copied position.
-					this.selectionMap = (Tilemap)this.CselectionMap.Clone();
+					this.selectionMap = this.CselectionMap.Clone();
 					this.selectW = this.CselectW;
 					this.selectH = this.CselectH;
 					this.selectX1 = this.CselectX1;
