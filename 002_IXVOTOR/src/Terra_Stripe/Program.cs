@@ -195,8 +195,8 @@ namespace Terra_Stripe
 			SnesAddress[] misc_addresses = new SnesAddress[86];
 			string[] names = new string[45];
 			string[] misc_names = new string[86];
-			RomAddress[] loc1 = new RomAddress[45];
-			RomAddress[] loc2 = new RomAddress[86];
+			RomAddress[] locations = new RomAddress[45];
+			RomAddress[] misc_locations = new RomAddress[86];
 			SnesAddress exgfx2low = null;
 			SnesAddress exgfx2high = null;
 			bool unexpanded = false;
@@ -211,7 +211,7 @@ namespace Terra_Stripe
 				// The size must be a multiple of 0x8000 plus exactly 512 header bytes. For
 				// example, 0x80000 + 512 = 524800 passes, and 524800 is also the largest size
 				// treated as unexpanded below.
-				int headerSize = (int)file.Length % 0x8000;
+				int headerSize = file.Length % 0x8000;
 				if (headerSize == 0) {
 					throw new StringException("This ROM is unheadered and will not be loaded.");
 				} else if (headerSize != 512) {
@@ -236,13 +236,13 @@ namespace Terra_Stripe
 				// at target + 0x6D. Either way a mismatch only warns.
 				file.Seek((RomAddress)new SnesAddress(true, 0xAA4B, true));
 				checkByte = file.ReadByte();
-				int tempbyte = (int)file.ReadLong();
+				int target = (int)file.ReadLong();
 				if (checkByte != 0x22) {
 					MessageBox.Show("JSL to file decompression routine not found.\nProgram may not function correctly.", "Warning!");
-				} else if (tempbyte != 0xBA28) {
-					file.Seek((RomAddress)(new SnesAddress(true, tempbyte, true) + 0x006D));
-					tempbyte = (int)file.ReadLong();
-					if (tempbyte != 0xBA28) {
+				} else if (target != 0xBA28) {
+					file.Seek((RomAddress)(new SnesAddress(true, target, true) + 0x006D));
+					target = (int)file.ReadLong();
+					if (target != 0xBA28) {
 						MessageBox.Show("File decompression routine has been moved to an unknown location.\nProgram may not function correctly.", "Warning!");
 					}
 				}
@@ -271,13 +271,13 @@ namespace Terra_Stripe
 						file.Seek(curImg);
 						checkByte = file.ReadByte();
 						if (checkByte == 0) {
-							string tempStr = file.ReadString();
-							SnesAddress tempAddr = new SnesAddress(true, (int)file.Position, false);
+							string imageName = file.ReadString();
+							SnesAddress dataAddress = new SnesAddress(true, file.Position, false);
 							// Scan returns the position just after the "STRIPE1" text. Sixteen
 							// bytes back is the start of the RATS tag, matching the layout
 							// SaveImage writes. The 0x00 check skips matches that are not followed
 							// by a name.
-							imgData.Add(new ImageData(tempStr, new SnesAddress(true, curImg) - 16, tempAddr, false));
+							imgData.Add(new ImageData(imageName, new SnesAddress(true, curImg) - 16, dataAddress, false));
 						}
 					}
 				}
@@ -286,12 +286,12 @@ namespace Terra_Stripe
 				int loc = 0x29200;
 				
 				// 15 tilesets × 3 images, each a 3-byte pointer at 0x29200 + 3 × index, where
-				// index = tileset × 3 + image. loc1 keeps each pointer's file position so
+				// index = tileset × 3 + image. locations keeps each pointer's file position so
 				// SaveImage can repoint it.
 				for (int i = 0; i < 15; i++) {
 					for (int j = 0; j < 3; j++) {
 						int add = j + (i * 3);
-						loc1[add] = new RomAddress(loc);
+						locations[add] = new RomAddress(loc);
 						loc += 3;
 						int storedAddress = (int)file.ReadLong();
 						addresses[add] = new SnesAddress(true, storedAddress, true);
@@ -325,7 +325,7 @@ namespace Terra_Stripe
 				// 86 three-byte pointers from 0x06D0. constMiscImageNames must hold at least 86
 				// names, or this indexing throws.
 				for (int i = 0; i < misc_addresses.Length; i++) {
-					loc2[i] = new RomAddress(loc);
+					misc_locations[i] = new RomAddress(loc);
 					loc += 3;
 					int storedAddress = (int)file.ReadLong();
 					misc_addresses[i] = new SnesAddress(true, storedAddress, true);
@@ -350,7 +350,7 @@ namespace Terra_Stripe
 					GfxPalette pal = new GfxPalette(32);
 					file.Seek(palettePointers[i][0]);
 					for (uint j = 0; j < 0x2; j++) {
-						uint row = (uint)j << 4;
+						uint row = j << 4;
 						pal[row++] = (GfxColor)black;
 						pal[row++] = (GfxColor)white;
 						for (uint k = 0x2; k <= 0x7; k++) {
@@ -382,8 +382,8 @@ namespace Terra_Stripe
 				miscImagePointers = misc_addresses;
 				miscImageNames = misc_names;
 				customImages = imgData;
-				pointerLoc1   = loc1;
-				pointerLoc2   = loc2;
+				imagePointerLocations = locations;
+				miscImagePointerLocations = misc_locations;
 				exgfxLow      = exgfx2low;
 				exgfxHigh     = exgfx2high;
 				
@@ -479,15 +479,15 @@ namespace Terra_Stripe
 							
 							if (img.Layer1 > 0) {
 								unsupported = true;
-								unsupportedstr += "" + img.Layer1 + " layer 1 stripe" + (img.Layer1 > 1 ? "s\n" : "\n");
+								unsupportedstr += img.Layer1 + " layer 1 stripe" + (img.Layer1 > 1 ? "s\n" : "\n");
 							}
 							if (img.Layer2 > 0) {
 								unsupported = true;
-								unsupportedstr += "" + img.Layer2 + " layer 2 stripe" + (img.Layer2 > 1 ? "s\n" : "\n");
+								unsupportedstr += img.Layer2 + " layer 2 stripe" + (img.Layer2 > 1 ? "s\n" : "\n");
 							}
 							if (img.LayerX > 0) {
 								unsupported = true;
-								unsupportedstr += "" + img.LayerX + " unknown stripe" + (img.LayerX > 1 ? "s\n" : "\n");
+								unsupportedstr += img.LayerX + " unknown stripe" + (img.LayerX > 1 ? "s\n" : "\n");
 							}
 							if (unsupported) {
 								MessageBox.Show("The stripe image contains unsupported data which has been discarded:\n" + unsupportedstr + "The unsupported data will not be shown or saved.", "Warning!");
@@ -526,14 +526,14 @@ namespace Terra_Stripe
 					
 					switch (type) {
 					case ImageType.TilesetImage:
-						imagePointer = pointerLoc1[id];
+						imagePointer = imagePointerLocations[id];
 						// Reverses the table index: id 7 is tileset 2, image 1.
 						uint set = id / 3;
 						uint num = id % 3;
 						pointedImageName = "Tileset " + set + " - Image " + num;
 						break;
 					case ImageType.MiscImage:
-						imagePointer = pointerLoc2[id];
+						imagePointer = miscImagePointerLocations[id];
 						pointedImageName = constMiscImageNames[id];
 						break;
 					case ImageType.UnpointedImage:
@@ -672,7 +672,7 @@ namespace Terra_Stripe
 			if (!drawEmpty) {
 				romGraphics.DrawDouble(back, bgColor, drawTile, 0, 0, romPalettes[currentPalette], drawPalette, drawFlipX, drawFlipY);
 			} else {
-				Color col1 = (Color)bgColor;
+				Color col1 = bgColor;
 				Color col2 = new Color(0xFF, 0xFF, 0xFF);
 				for (uint i = 0; i < 0x8; i++) {
 					for (uint j = 0; j < 0x8; j++) {
@@ -705,12 +705,12 @@ namespace Terra_Stripe
 			for (uint i = 0; i < 2; i++) {
 				for (uint j = 0; j < 16; j++) {
 					GfxColor col = romPalettes[currentPalette][i, j, Bpp.Bpp4];
-					uint x = (uint)(j << 4);
-					uint y = (uint)(i << 4);
+					uint x = j << 4;
+					uint y = i << 4;
 					
 					for (uint k = 0; k < 0x10; k++) {
 						for (uint l = 0; l < 0x10; l++) {
-							back[l | x, k | y] = (Color)col;
+							back[l | x, k | y] = col;
 						}
 					}
 				}
@@ -811,7 +811,7 @@ namespace Terra_Stripe
 		}
 		
 		public static void Bg(int col) {
-			bgColor = (GfxColor)bgColors[col];
+			bgColor = bgColors[col];
 			if (imageLoaded) {
 				UpdatePicker();
 				RenderField();
@@ -888,10 +888,8 @@ namespace Terra_Stripe
 				RomData data = Compress();
 
 				// Counts the bytes that follow the RATS header: 8 for "@STRIPE1", one 0x00, the
-				// name, one byte after the name, and the data. The fixed 10 bytes in this sum come
-				// from undoSize, so changing undoSize also changes the RATS length that is
-				// written.
-				uint ratsLength    = (uint)(data.Length + undoSize + imageName.Length);
+				// name, one byte after the name, and the data.
+				uint ratsLength    = (uint)(data.Length + 10 + imageName.Length);
 				// The data starts 18 + name length bytes after the RATS tag: 8 for the tag, 8 for
 				// "@STRIPE1", the 0x00, the name and one byte after it. A three-letter name puts
 				// the data at tag + 21. LoadRom finds the same spot by reading the name back.
@@ -931,13 +929,10 @@ namespace Terra_Stripe
 				// tables points to it.
 				if (repoint && RepointPossible()) {
 					file.Seek(imagePointer);
-					int full   = (int)imgData.snesAddress;
-					byte low    = (byte) full;
-					byte high   = (byte) (full >> 8);
-					byte extra  = (byte) (full >> 16);
-					file.WriteByte(low);
-					file.WriteByte(high);
-					file.WriteByte(extra);
+					int full   = imgData.snesAddress;
+					file.WriteByte((byte) full);
+					file.WriteByte((byte) (full >> 8));
+					file.WriteByte((byte) (full >> 16));
 				}
 				
 				file.Close();
@@ -1008,11 +1003,11 @@ namespace Terra_Stripe
 			}
 		}
 
-		private static bool ValidImageName(string a) {
-			foreach (char c in a) {
+		private static bool ValidImageName(string name) {
+			foreach (char c in name) {
 				// Keeps every character within 0x20-0xFF, the range the error message above
 				// promises.
-				if (c > (char)0xFF || c < (char)0x20) {
+				if (c > 0xFF || c < 0x20) {
 					return false;
 				}
 			}
@@ -1117,7 +1112,7 @@ namespace Terra_Stripe
 			bool ok = true;
 			// The block is zeroed only when "STAR" is found at the recorded address. These throws
 			// are not caught here, so callers must handle StringException.
-			if (header[0] != (byte)'S' || header[1] != (byte)'T' || header[2] != (byte)'A' || header[3] != (byte)'R') {
+			if (header[0] != 'S' || header[1] != 'T' || header[2] != 'A' || header[3] != 'R') {
 				ok = false;
 			}
 			if (!ok) {
@@ -1245,8 +1240,8 @@ namespace Terra_Stripe
 		#endregion
 		#region Data Lists
 		///<summary>Locations in the ROM of the pointers to the tileset images and the miscellaneous images</summary>  
-		public static RomAddress[] pointerLoc1 = null;
-		public static RomAddress[] pointerLoc2 = null;
+		public static RomAddress[] imagePointerLocations = null;
+		public static RomAddress[] miscImagePointerLocations = null;
 
 		///<summary>List of all the addresses of the miscellaneous images that can be loaded from ROM</summary>  
 		public static SnesAddress[] miscImagePointers = null;
