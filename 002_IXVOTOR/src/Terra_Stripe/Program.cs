@@ -929,7 +929,7 @@ namespace Terra_Stripe
 				// tables points to it.
 				if (repoint && RepointPossible()) {
 					file.Seek(imagePointer);
-					int full   = imgData.snesAddress;
+					int full = imgData.snesAddress;
 					file.WriteByte((byte) full);
 					file.WriteByte((byte) (full >> 8));
 					file.WriteByte((byte) (full >> 16));
